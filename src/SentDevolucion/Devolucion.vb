@@ -468,7 +468,8 @@ Public Class Devolucion
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-
+            dr.Close()
+            ser.Cerrar(sqlc)
         End Try
         Return 0
     End Function
@@ -522,6 +523,7 @@ Public Class Devolucion
                         cmd.CommandText = sql
                         cmd.ExecuteNonQuery()
                     End While
+                    dtCuotas.Close()
                 End If
                 sql = ""
                 ' Credit note and affected-invoice rows are deleted before the collection row they

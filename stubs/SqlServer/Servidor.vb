@@ -91,6 +91,7 @@ Public Class Servidor
     ''' <summary>One client message, its packets joined; Nothing when the client has gone.</summary>
     Private Shared Function Recibir(ByVal red As Stream, ByRef tipo As Byte, ByRef estado As Byte) As Byte()
         Dim mensaje As New MemoryStream
+        estado = 0
         Do
             Dim cabecera As Byte() = Leer(red, 8)
             If cabecera Is Nothing Then Return Nothing
