@@ -23,7 +23,7 @@ Public Class Interprete
     Private tokens As List(Of String)
     Private pos As Integer
     Public Resultados As List(Of Resultado)
-    Public EnTransaccion As Boolean
+    Private EnTransaccion As Boolean
 
     Sub New(ByVal archivo As String, Optional ByVal nueva As Boolean = False)
         conexion = New SqliteConnection("Data Source=" & archivo)

@@ -49,7 +49,9 @@ Public Class Servidor
                     Case &H12
                         salida.Write(New Byte() {1, 0, 6, 0, 1, &HFF, 2})
                     Case &H10
-                        salida.Write(New Byte() {&HE3, 8, 0, 7, 5, 9, 4, &HD0, 0, &H34, 0, &HAD})
+                        salida.Write(New Byte() {&HE3, 8, 0, 7, 5})
+                        salida.Write(Intercalacion)
+                        salida.Write(New Byte() {0, &HAD})
                         salida.Write(CUShort(10 + 2 * "SqlServer".Length))
                         salida.Write(New Byte() {1, &H74, 0, 0, 4})
                         BVarchar(salida, "SqlServer")
