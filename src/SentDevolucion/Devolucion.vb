@@ -56,12 +56,14 @@ Public Class Devolucion
             ' while that number already exists for this voucher type. With 100 and 101 taken, a
             ' request for 100 is stored as 102. DETPC.ULTIMO gets numerodevolucion as passed, not
             ' the number the loop settled on. The final SELECT is the only result set read back.
+            ' Both reads lock DEVOLUCION to the end of the transaction, so a return saved at the
+            ' same time waits and then counts this one.
             sql = "DECLARE @EXISTE INTEGER, @CONDICION INTEGER, @NUMEROCOMPROBANTE VARCHAR(20), @NUMORDEN VARCHAR(20), @CODIGO AS NUMERIC(18) " & _
-                  "SET @CODIGO = (SELECT ISNULL(MAX(CODDEVOLUCION), 0) + 1 FROM DEVOLUCION) " & _
+                  "SET @CODIGO = (SELECT ISNULL(MAX(CODDEVOLUCION), 0) + 1 FROM DEVOLUCION WITH (UPDLOCK, HOLDLOCK)) " & _
                   "SET  @CONDICION = 10 /*SET @NUMORDEN = (SELECT ISNULL(D.ULTIMO+1,1) AS ULTIMO FROM DETPC D WHERE D.CODEMPRESA = " & codigo_empresa & " AND D.CODSUCURSAL = " & codigo_sucursal & " AND D.IP = @IP AND D.CODCOMPROBANTE = " & codigo_comprobante & ") */ SET @NUMORDEN = @NUMDEVOLUCION " & _
                   "WHILE @CONDICION = 10 " & _
                   "	BEGIN " & _
-                  "		SELECT @EXISTE=ISNULL(MAX(CODDEVOLUCION),0) FROM DEVOLUCION " & _
+                  "		SELECT @EXISTE=ISNULL(MAX(CODDEVOLUCION),0) FROM DEVOLUCION WITH (UPDLOCK, HOLDLOCK) " & _
                   "       WHERE NUMDEVOLUCION = @NUMORDEN AND CODCOMPROBANTE = " & codigo_comprobante & _
                   " 		IF @EXISTE = 0 " & _
                   "			BEGIN " & _
@@ -73,7 +75,7 @@ Public Class Devolucion
                   "				SET @NUMORDEN = @NUMORDEN + 1 " & _
                   "			END " & _
                   "		END " & _
-                  "INSERT INTO DEVOLUCION(CODDEVOLUCION, CODMONEDA, CODUSUARIO, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMDEVOLUCION, FECHADEVOLUCION, CODVENTA, COTIZACION1, COTIZACION2, TOTALEXENTA, TOTALGRAVADA, TOTALIVA, TOTALDEVOLUCION, TOTALDESCUENTO, PORCENTAJEDESCUENTO, FECGRA, CODVENDEDOR, ESTADO, TIMBRADO, OBSERVACION)  VALUES (@CODIGO, " & codigo_moneda & ", " & codigo_usuario & ", " & codigo_empresa & ", " & codigo_sucursal & ", " & codigo_cliente & ", " & codigo_comprobante & ", @NUMEROCOMPROBANTE,'" & fecha_Devolucion & "', @CODVENTA, @COTIZACION1, @COTIZACION2, @TOTALEXENTA, @TOTALGRAVADA, @TOTALIVA, @TOTALDEVOLUCION, @TOTALDESCUENTO, @PORCENTAJEDESCUENTO,GETDATE(), " & codvendedor & ", " & estado & ", @TIMBRADO, @OBSERVACION)" & _
+                  "INSERT INTO DEVOLUCION(CODDEVOLUCION, CODMONEDA, CODUSUARIO, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMDEVOLUCION, FECHADEVOLUCION, CODVENTA, COTIZACION1, COTIZACION2, TOTALEXENTA, TOTALGRAVADA, TOTALIVA, TOTALDEVOLUCION, TOTALDESCUENTO, PORCENTAJEDESCUENTO, FECGRA, CODVENDEDOR, ESTADO, TIMBRADO, OBSERVACION)  VALUES (@CODIGO, " & codigo_moneda & ", " & codigo_usuario & ", " & codigo_empresa & ", " & codigo_sucursal & ", " & codigo_cliente & ", " & codigo_comprobante & ", @NUMEROCOMPROBANTE, @FECHADEVOLUCION, @CODVENTA, @COTIZACION1, @COTIZACION2, @TOTALEXENTA, @TOTALGRAVADA, @TOTALIVA, @TOTALDEVOLUCION, @TOTALDESCUENTO, @PORCENTAJEDESCUENTO,GETDATE(), " & codvendedor & ", " & estado & ", @TIMBRADO, @OBSERVACION)" & _
                   "UPDATE DETPC SET ULTIMO = @ULTIMO WHERE IP = @IP AND CODEMPRESA = " & codigo_empresa & " AND CODSUCURSAL = " & codigo_sucursal & " AND CODCOMPROBANTE = " & codigo_comprobante & " " & _
                   "SELECT @CODIGO AS CODIGO "
 
@@ -81,6 +83,7 @@ Public Class Devolucion
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@IP", If(codigo_ip, ""))
             cmd.Parameters.AddWithValue("@NUMDEVOLUCION", If(numero_Devolucion, ""))
+            cmd.Parameters.AddWithValue("@FECHADEVOLUCION", fecha_Devolucion)
             cmd.Parameters.AddWithValue("@OBSERVACION", If(observacion, ""))
             cmd.Parameters.AddWithValue("@CODVENTA", If(codventas = "Null", CObj(DBNull.Value), CObj(codventas)))
             cmd.Parameters.AddWithValue("@COTIZACION1", cotizacion1)
@@ -162,7 +165,7 @@ Public Class Devolucion
                     "ELSE BEGIN" & _
                     "    INSERT INTO PRODUCTOSUCURSAL(CODPRODUCTO,CODSUCURSAL,CANTIDAD," & _
                     "    STOCKINICIAL,ULTIMOINVENTARIO,FECGRA)" & _
-                    "    VALUES(@CODPRODUCTO,@CODSUCURSAL,@CANTIDAD, 0, '" & fecha_Devolucion & "', GETDATE()) " & _
+                    "    VALUES(@CODPRODUCTO,@CODSUCURSAL,@CANTIDAD, 0, @FECHADEVOLUCION, GETDATE()) " & _
                     "END " & vbNewLine
                 cmd.CommandText = sql
                 cmd.Parameters.Clear()
@@ -174,6 +177,7 @@ Public Class Devolucion
                 cmd.Parameters.AddWithValue("@COSTOULTIMO", costoUltimo)
                 cmd.Parameters.AddWithValue("@IVA", porcIva)
                 cmd.Parameters.AddWithValue("@DESCUENTO", porcDesc)
+                cmd.Parameters.AddWithValue("@FECHADEVOLUCION", fecha_Devolucion)
                 cmd.ExecuteNonQuery()
             Next
             cmd.Parameters.Clear()
@@ -262,7 +266,7 @@ Public Class Devolucion
         ser.Abrir(sqlc)
         Try
             sql = ""
-            ' Errors are swallowed, so the caller gets whatever rows were filled, possibly none.
+            ' An error is shown, and the caller gets whatever rows were filled, possibly none.
             sql = "SELECT CODDEVOLUCION AS CODDEVOLUCION FROM DEVOLUCION " & _
             "WHERE CODEMPRESA = " & codigo_empresa & ""
             cmd.Connection = sqlc
@@ -271,6 +275,7 @@ Public Class Devolucion
             da.Fill(dtCodigo)
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -348,7 +353,7 @@ Public Class Devolucion
         dtProducto.Rows.Clear()
         sql = ""
         ' The inner join to DESCUENTOPRODUCTO means a product whose CODDESCUENTO matches no
-        ' discount row comes back empty. Errors also leave the table empty.
+        ' discount row comes back empty. An error is shown and also leaves the table empty.
         sql = "SELECT RTRIM(DESPRODUCTO) AS DESPRODUCTO, CODMONEDA, PORCENTAJEDESCUENTO, COSTOANTERIOR, ULTIMOCOSTO, ISNULL(COSTOPP, 0) AS COSTOPP, I.PORCENTAJEIVA, I.COHEFICIENTE FROM PRODUCTOS P INNER JOIN IVA I ON P.CODIVA = I.CODIVA INNER JOIN DESCUENTOPRODUCTO D ON P.CODDESCUENTO = D.CODDESCUENTO WHERE CODPRODUCTO = " & codigoProducto & " "
         Try
             cmd.Connection = sqlc
@@ -356,6 +361,7 @@ Public Class Devolucion
             da = New SqlDataAdapter(cmd)
             da.Fill(dtProducto)
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -619,6 +625,7 @@ Public Class Devolucion
             da.Fill(dtDescripcion)
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             sqlc.Close()
             ser.Cerrar(sqlc)

@@ -1,9 +1,9 @@
 ' Stand-in for SQL Server, part 2 of 2: runs the T-SQL subset that SentDevolucion sends on SQLite.
 ' Batches of statements with no separators, DECLARE, SET, SELECT @v = ..., IF / ELSE, WHILE and
 ' BEGIN ... END are interpreted here; each plain statement goes to SQLite with ISNULL, GETDATE(),
-' CONVERT(..., 103), and + next to a string literal rewritten, and with the variables and
-' parameters bound. Dates are stored as 'yyyy-mm-dd hh:mm:ss' text; string literals and values
-' in m/d/yyyy or ISO form are read as dates.
+' CONVERT(..., 103), and + next to a string literal rewritten, table hints dropped, and with the
+' variables and parameters bound. Dates are stored as 'yyyy-mm-dd hh:mm:ss' text; string
+' literals and values in m/d/yyyy or ISO form are read as dates.
 
 ''' <summary>A result set, or the rows that a statement changed when Cuenta is not -1.</summary>
 Public Class Resultado
@@ -26,7 +26,7 @@ Public Class Interprete
     Private EnTransaccion As Boolean
 
     Sub New(ByVal archivo As String, Optional ByVal nueva As Boolean = False)
-        conexion = New SqliteConnection("Data Source=" & archivo)
+        conexion = New SqliteConnection("Data Source=" & archivo & ";Journal Mode=Default")
         conexion.Open()
         If nueva Then Directo("PRAGMA journal_mode = WAL")
         Directo("PRAGMA busy_timeout = 10000")
@@ -272,6 +272,13 @@ Public Class Interprete
                     Dim estilo As Integer = Siguiente(x, fin)
                     t = "strftime('%d/%m/%Y', " & Traducir(x, estilo) & ")"
                     i = estilo + 2
+                Case "WITH"
+                    ' A table hint. In a transaction UPDLOCK takes SQLite's write lock, so another
+                    ' session waits here until this one ends, as on SQL Server's update lock.
+                    Dim cierre As Integer = tokens.IndexOf(")", i)
+                    If EnTransaccion AndAlso tokens.GetRange(i, cierre - i).Contains("UPDLOCK") Then Directo("DELETE FROM " & tokens(i - 1) & " WHERE 0")
+                    t = ""
+                    i = cierre
                 Case "+"
                     If tokens(i - 1).EndsWith("'") OrElse tokens(i + 1).StartsWith("'") Then t = "||"
                 Case Else

@@ -66,11 +66,21 @@ Public Class DevolucionTests
     <Fact>
     Sub Insertar_GuardaLaDevolucionSumaStockYCreaElQueFalta()
         Dim antes As Decimal = Stock(1)
-        Dim codigo As Long = Insertar(New Devolucion, "600", "1", Detalles(1, "2", 2, "1,5"))
+        ' On a workstation that writes dates day first.
+        Dim cultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-PY")
+        Dim codigo As Long
+        Try
+            codigo = Insertar(New Devolucion, "600", "1", Detalles(1, "2", 2, "1,5"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+        End Try
         Assert.True(codigo > 0)
+        Assert.Equal("15/12/2026", Valor("SELECT CONVERT(VARCHAR(10), FECHADEVOLUCION, 103) FROM DEVOLUCION WHERE CODDEVOLUCION = @P0", codigo))
         Assert.Equal(antes + 2, Stock(1))
         Assert.Equal(1.5D, Stock(2))
         Assert.Equal(0D, CDec(Valor("SELECT STOCKINICIAL FROM PRODUCTOSUCURSAL WHERE CODPRODUCTO = @P0", 2)))
+        Assert.Equal("15/12/2026", Valor("SELECT CONVERT(VARCHAR(10), ULTIMOINVENTARIO, 103) FROM PRODUCTOSUCURSAL WHERE CODPRODUCTO = @P0", 2))
         Assert.Equal("600", Valor("SELECT ULTIMO FROM DETPC WHERE IP = @P0", "PC1"))
         Assert.Equal(1L, CLng(Valor("SELECT COUNT(*) FROM AUDITORIA WHERE NUMERO = @P0 AND ALTA = 1", "600 ")))
     End Sub
@@ -82,6 +92,16 @@ Public Class DevolucionTests
             Dim codigo As Long = Insertar(devolucion, "500", "0", Detalles(1, "1"))
             Assert.Equal(esperado, Valor("SELECT NUMDEVOLUCION FROM DEVOLUCION WHERE CODDEVOLUCION = @P0", codigo))
         Next
+        ' Another client is saving 503 at the same time: this save waits for it, then goes past it.
+        Using otra As New SqlConnection(ConfigurationManager.ConnectionStrings("BD").ConnectionString)
+            otra.Open()
+            Dim transaccion As SqlTransaction = otra.BeginTransaction
+            Call New SqlCommand("INSERT INTO DEVOLUCION(CODDEVOLUCION, CODCOMPROBANTE, NUMDEVOLUCION) VALUES ((SELECT MAX(CODDEVOLUCION) + 1 FROM DEVOLUCION), 1, '503')", otra, transaccion).ExecuteNonQuery()
+            Dim guardada As Threading.Tasks.Task(Of Long) = Threading.Tasks.Task.Run(Function() Insertar(devolucion, "503", "0", Detalles(1, "1")))
+            Threading.Thread.Sleep(500)
+            transaccion.Commit()
+            Assert.Equal("504", Valor("SELECT NUMDEVOLUCION FROM DEVOLUCION WHERE CODDEVOLUCION = @P0", guardada.Result))
+        End Using
     End Sub
 
     <Fact>
