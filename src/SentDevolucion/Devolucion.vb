@@ -4,7 +4,7 @@ Imports System.Data.SqlClient
 Public Class Devolucion
     Private funcion As New Funcion.Funcion
     Private auditoria As New SentAuditoria.Auditoria
-    Private SentCobranzas As New SentCobranzas.Cobranzas
+    Private cobranzas As New SentCobranzas.Cobranzas
 
     Private ser As New BD.ABD
     ''' <summary>
@@ -486,7 +486,7 @@ Public Class Devolucion
     ''' </summary>
     Function anular(ByVal cod_Devolucion As Long, ByVal codigo_sucursal As Long, ByVal detalles As DataTable, ByVal codcomprobante As Long, ByVal codempresa As Long, ByVal numero As String, ByVal codmoneda As Long, ByVal cotizacion1 As String, ByVal cotizacion2 As String, ByVal fecha As String, ByVal importes As String, ByVal codusuario As Long) As Boolean
         ser.Abrir(sqlc)
-        Dim transaccion As SqlTransaction = sqlc.BeginTransaction(IsolationLevel.Snapshot, "AnularTransferencia")
+        Dim transaccion As SqlTransaction = sqlc.BeginTransaction(IsolationLevel.Snapshot, "AnularDevolucion")
         cmd.Connection = sqlc
         cmd.Transaction = transaccion
         Dim cantidad As String
@@ -502,34 +502,34 @@ Public Class Devolucion
                 If modpago = 1 Then
                     Dim saldofc As Decimal
                     Dim monto As Decimal
-                    Dim dtCuotas As SqlDataReader
+                    Dim drCuotas As SqlDataReader
                     ' importes is converted under the current culture. Text that does not parse
                     ' throws, and the Catch rolls everything back.
                     Dim saldo As Decimal = importes
-                    dtCuotas = SentCobranzas.Debitos_AnularDevolucion(codventa, codempresa, codcobranza)
+                    drCuotas = cobranzas.Debitos_AnularDevolucion(codventa, codempresa, codcobranza)
                     ' The amount to restore is spread over the instalments in the order the reader
                     ' yields them. An instalment the remaining amount fully covers is reset to its
                     ' IMPORTECUOTA. The last, partly covered one has the remainder added to its
                     ' balance. Example: 150 over two instalments of 100 sets the first to 100 and
                     ' adds 50 to the second.
-                    While dtCuotas.Read And saldo > 0
-                        saldofc = dtCuotas("IMPORTECUOTA")
+                    While drCuotas.Read And saldo > 0
+                        saldofc = drCuotas("IMPORTECUOTA")
                         sql = ""
                         If saldo >= saldofc Then
                             monto = saldofc
                             saldo = saldo - saldofc
                             ' ToString follows the current culture, so a comma decimal point is
                             ' swapped for the dot the SQL text needs.
-                            sql = "UPDATE FACTURACOBRAR SET SALDOCUOTA = " & monto.ToString.Replace(",", ".") & " WHERE CODNUMEROCUOTA = " & dtCuotas("CODNUMEROCUOTA") & " AND CODVENTA = " & codventa & " AND CODEMPRESA = " & codempresa
+                            sql = "UPDATE FACTURACOBRAR SET SALDOCUOTA = " & monto.ToString.Replace(",", ".") & " WHERE CODNUMEROCUOTA = " & drCuotas("CODNUMEROCUOTA") & " AND CODVENTA = " & codventa & " AND CODEMPRESA = " & codempresa
                         Else
                             monto = saldo
                             saldo = 0
-                            sql = "UPDATE FACTURACOBRAR SET SALDOCUOTA = SALDOCUOTA + " & monto.ToString.Replace(",", ".") & " WHERE CODNUMEROCUOTA = " & dtCuotas("CODNUMEROCUOTA") & " AND CODVENTA = " & codventa & " AND CODEMPRESA = " & codempresa
+                            sql = "UPDATE FACTURACOBRAR SET SALDOCUOTA = SALDOCUOTA + " & monto.ToString.Replace(",", ".") & " WHERE CODNUMEROCUOTA = " & drCuotas("CODNUMEROCUOTA") & " AND CODVENTA = " & codventa & " AND CODEMPRESA = " & codempresa
                         End If
                         cmd.CommandText = sql
                         cmd.ExecuteNonQuery()
                     End While
-                    dtCuotas.Close()
+                    drCuotas.Close()
                 End If
                 sql = ""
                 ' Credit note and affected-invoice rows are deleted before the collection row they
@@ -574,7 +574,7 @@ Public Class Devolucion
             ' Rollback itself can throw when the connection is gone. Either way the method reports
             ' False.
             Try
-                transaccion.Rollback("AnularTransferencia")
+                transaccion.Rollback("AnularDevolucion")
             Catch excRollback As SqlException
                 If Not transaccion.Connection Is Nothing Then
                     Return False
