@@ -146,8 +146,8 @@ Public Class Interprete
                 Dim cierto As Boolean
                 Do
                     pos = inicio
-                    Dim condicion As Integer = Hasta()
-                    cierto = ejecutar AndAlso Me.Condicion(condicion, pos)
+                    Dim inicioCondicion As Integer = Hasta()
+                    cierto = ejecutar AndAlso Condicion(inicioCondicion, pos)
                     Sentencia(cierto)
                 Loop While cierto
             Case "DECLARE"
